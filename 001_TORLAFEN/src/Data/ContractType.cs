@@ -1,0 +1,10 @@
+namespace TORLAFEN.Data
+{
+    public enum ContractType
+    {
+        Electronic,
+        Pit,
+        Routed,
+        SideBySide
+    }
+}

@@ -1,0 +1,4 @@
+namespace TORLAFEN.Data {
+	internal class NamespaceDoc {
+	}
+}

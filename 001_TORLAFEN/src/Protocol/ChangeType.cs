@@ -1,0 +1,11 @@
+namespace TORLAFEN.Protocol
+{
+    public enum ChangeType
+    {
+        None,
+        Add,
+        Update,
+        Delete,
+        Reset
+    }
+}

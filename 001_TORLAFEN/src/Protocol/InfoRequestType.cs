@@ -1,0 +1,8 @@
+namespace TORLAFEN.Protocol
+{
+    public enum InfoRequestType
+    {
+        QuoteDetails,
+        IndexComponents
+    }
+}

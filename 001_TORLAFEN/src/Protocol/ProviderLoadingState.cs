@@ -1,0 +1,9 @@
+namespace TORLAFEN.Protocol
+{
+    public enum ProviderLoadingState
+    {
+        None,
+        PreLoad,
+        PostLoad,
+    }
+}

@@ -1,0 +1,11 @@
+namespace TORLAFEN.Protocol
+{
+    public enum SubscribeType
+    {
+        None,
+        Subscribe,
+        Unsubscribe,
+        Reset,
+        Load
+    }
+}

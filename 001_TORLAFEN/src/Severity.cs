@@ -1,0 +1,12 @@
+namespace TORLAFEN
+{
+    public enum Severity
+    {
+        N_A,
+        Dbg,
+        Inf,
+        Wrn,
+        Err,
+        Crt,
+    }
+}

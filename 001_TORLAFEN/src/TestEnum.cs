@@ -1,0 +1,9 @@
+namespace TORLAFEN
+{
+    internal enum TestEnum
+    {
+        One,
+        Two,
+        Three
+    }
+}
