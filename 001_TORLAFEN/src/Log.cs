@@ -45,7 +45,7 @@ namespace TORLAFEN
             m_date = date;
             if (!Directory.Exists(logpath))
                 Directory.CreateDirectory(logpath);
-            string filename = logpath + @"\" + ProcName + m_date.ToString("yyyyMMdd");
+            string filename = Path.Combine(logpath, ProcName + m_date.ToString("yyyyMMdd"));
             string fw = filename;
             for (int i = 0; i < 10; )
             {

@@ -43,9 +43,9 @@ namespace TORLAFEN.CommLib {
             }
 			MemoryStream ms = new MemoryStream(src);
 			CryptoStream cs = new CryptoStream(ms, m_decryptor, CryptoStreamMode.Read);
-			byte[] buff = new byte[src.Length];
-			cs.Read(buff, 0, src.Length);
-			return buff;
+			MemoryStream buff = new MemoryStream();
+			cs.CopyTo(buff);
+			return buff.ToArray();
 		}
 
         byte[] Encrypt (byte[] data) {

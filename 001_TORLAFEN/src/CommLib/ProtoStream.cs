@@ -46,9 +46,9 @@ namespace TORLAFEN.CommLib
       {
         MemoryStream ms = new MemoryStream(src);
         CryptoStream cs = new CryptoStream(ms, m_decryptor, CryptoStreamMode.Read);
-        byte[] ret = new byte[src.Length];
-        cs.Read(ret, 0, src.Length);
-        return ret;
+        MemoryStream ret = new MemoryStream();
+        cs.CopyTo(ret);
+        return ret.ToArray();
       }
       return src;
     }
