@@ -28,6 +28,7 @@ Public Class TORLAFENClientProxy
 
         findReq = Nothing
 
+        SyncLock ReqList
         For i = 0 To ReqList.Count - 1
             tmp = ReqList.Item(i)
             If (tmp.id = ReqId) Then
@@ -36,6 +37,7 @@ Public Class TORLAFENClientProxy
                 Exit For
             End If
         Next
+        End SyncLock
 
     End Function
 
@@ -356,36 +358,42 @@ Public Class TORLAFENClientProxy
         Dim sc As TORLAFEN.API.SymbolLookupCriteria
         Dim r As reqObject
 
+        SyncLock ReqList
         sc = local_TORLAFENClient.SymbolLookup(Symbol)
         r = New reqObject
         r.id = sc.ID
         r.reqtype = 1
 
         ReqList.Add(r)
+        End SyncLock
     End Sub
 
     Public Sub UnsubscribeContract(ByVal Symbol As String)
         Dim sc As TORLAFEN.API.SymbolLookupCriteria
         Dim r As reqObject
 
+        SyncLock ReqList
         sc = local_TORLAFENClient.SymbolLookup(Symbol)
         r = New reqObject
         r.id = sc.ID
         r.reqtype = 2
 
         ReqList.Add(r)
+        End SyncLock
     End Sub
 
     Public Sub SubscribeDepth(ByVal symbol As String)
         Dim sc As TORLAFEN.API.SymbolLookupCriteria
         Dim r As reqObject
 
+        SyncLock ReqList
         sc = local_TORLAFENClient.SymbolLookup(symbol)
         r = New reqObject
         r.id = sc.ID
         r.reqtype = 3
 
         ReqList.Add(r)
+        End SyncLock
     End Sub
 
     Public Sub UnsubscribeDepth(ByVal Symbol As String)
@@ -393,12 +401,14 @@ Public Class TORLAFENClientProxy
         Dim sc As TORLAFEN.API.SymbolLookupCriteria
         Dim r As reqObject
 
+        SyncLock ReqList
         sc = local_TORLAFENClient.SymbolLookup(Symbol)
         r = New reqObject
         r.id = sc.ID
         r.reqtype = 4
 
         ReqList.Add(r)
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -409,6 +419,7 @@ Public Class TORLAFENClientProxy
         Dim sc As TORLAFEN.API.SymbolLookupCriteria
         Dim r As reqObject
 
+        SyncLock ReqList
         sc = local_TORLAFENClient.SymbolLookup(Symbol)
         r = New reqObject
         r.id = sc.ID
@@ -418,6 +429,7 @@ Public Class TORLAFENClientProxy
         r.TargetDate = TargetDate
 
         ReqList.Add(r)
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -442,7 +454,7 @@ Public Class TORLAFENClientProxy
 
             toDate = Now
             Try
-                local_TORLAFENClient.RequestBars(contract, hdate, toDate, TORLAFEN.Data.SubscriptionType.BARS_DAILY, 1)
+                local_TORLAFENClient.RequestBars(contract, hdate, toDate, TORLAFEN.Data.SubscriptionType.DayBar, 1)
             Catch
                 local_Events.OnError(99, "Failed Daily Request")
             End Try
@@ -467,7 +479,7 @@ Public Class TORLAFENClientProxy
             End If
 
             Try
-                local_TORLAFENClient.RequestBars(contract, hdate, toDate, TORLAFEN.Data.SubscriptionType.BARS_SECS, 1)
+                local_TORLAFENClient.RequestBars(contract, hdate, toDate, TORLAFEN.Data.SubscriptionType.SecondBar, 1)
             Catch
                 local_Events.OnError(99, "Failed Minute Request")
             End Try
@@ -583,7 +595,7 @@ Public Class TORLAFENClientProxy
 
             ' A FILLED state whose fill total is below Quantity leaves orderstate at 0, the same
             ' as working.
-            If .CurrentState = TORLAFEN.Data.OrderState.FILLED Then
+            If .CurrentState = TORLAFEN.Data.OrderState.Completed Then
                 If ordersize >= .Quantity Then
                     orderstate = 1
                 End If
@@ -787,7 +799,7 @@ Public Class TORLAFENClientProxy
 
         ' Second-based bars with an interval of 1440 or more are reported through the daily event.
         ' Other second-based bars go through the minute event.
-        If Subscription.Type = TORLAFEN.Data.SubscriptionType.BARS_SECS Then
+        If Subscription.Type = TORLAFEN.Data.SubscriptionType.SecondBar Then
             Try
                 If Subscription.IntInterval >= 1440 Then
                     local_Events.OnDailyDataUpdate(Subscription.Contract.Symbol, TimeArray, OpenPrice, HighPrice, LowPrice, ClosePrice, Vol, Open_Interest, itotal)
@@ -796,7 +808,7 @@ Public Class TORLAFENClientProxy
                 End If
             Catch
             End Try
-        ElseIf Subscription.Type = TORLAFEN.Data.SubscriptionType.BARS_DAILY Then
+        ElseIf Subscription.Type = TORLAFEN.Data.SubscriptionType.DayBar Then
             Try
                 local_Events.OnDailyDataUpdate(Subscription.Contract.Symbol, TimeArray, OpenPrice, HighPrice, LowPrice, ClosePrice, Vol, Open_Interest, itotal)
             Catch
