@@ -202,11 +202,11 @@ namespace TORLAFEN
                     list[end] = item;
 
                 ++end;
-                end = end % count;
+                end = end % (count + 1);
                 if (end == index)
-                    index = (index+1) % count;
+                    index = (index+1) % (count + 1);
             }
-            for (int i = index; i != end; i = (i+1) % count)
+            for (int i = index; i != end; i = (i+1) % (count + 1))
             {
                 yield return list[i];
             }

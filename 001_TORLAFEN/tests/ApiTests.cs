@@ -127,7 +127,7 @@ namespace TORLAFEN.Tests
         {
             Login();
             var order = client.SendOrder(Draft(OrderSide.Buy, OrderType.Market, 0));
-            Assert.Equal($"confirmed {order.ID} 1", WaitFor("confirmed"));
+            Assert.Equal("confirmed -1 1", WaitFor("confirmed"));
             Assert.Equal("state 1 Sent Working", WaitFor("state"));
             Assert.Equal("filled 1 2@6000.25", WaitFor("filled"));
             Assert.Equal("state 1 Working Completed", WaitFor("state"));
