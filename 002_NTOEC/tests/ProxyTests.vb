@@ -55,6 +55,7 @@ Public Class ProxyTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        proxy.DisconnectServer()
         server.Dispose()
     End Sub
 
