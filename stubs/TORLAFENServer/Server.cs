@@ -207,7 +207,7 @@ namespace TORLAFEN.Server
             order.ID = m_Orders.Count + 1;
             var o = m_Orders[order.ID] = new WorkingOrder { Order = order };
             SendOrder(s, new OrderRequest { Order = order, ReplaceLocalID = localID });
-            var contract = order.ContractID > 0 && order.ContractID <= m_Market.Contracts.Count ? m_Market.Contracts[order.ContractID - 1] : null;
+            var contract = m_Market.Contracts.ElementAtOrDefault(order.ContractID - 1);
             if (contract == null || order.Quantity <= 0 || !s.User.Accounts.Contains(m_Market.Accounts.ElementAtOrDefault(order.AccountID - 1)?.Name))
             {
                 SetState(s, o, OrderState.Rejected);
