@@ -13,7 +13,7 @@ namespace TORLAFEN
         public TValue this[TKey key]
         {
             get { lock (SyncRoot) { TValue result; if (this.Direct.TryGetValue(key, out result)) { return result; } return default(TValue); } }
-            set { lock (SyncRoot) { Direct[key] = value; Back[value] = key; } }
+            set { lock (SyncRoot) { TValue old; if (Direct.TryGetValue(key, out old)) Back.Remove(old); Direct[key] = value; Back[value] = key; } }
         }
 
         public TKey GetBack(TValue value)

@@ -75,6 +75,9 @@ namespace TORLAFEN.Tests
             Assert.Equal((2, "one"), (map.GetBack("two"), map[1]));
             Assert.Equal(new KeyValuePair<int, string>(2, "two"), map.TryAdd(3, "two"));
             Assert.Equal(default, map.TryAdd(3, "three"));
+            map[2] = "deux";
+            Assert.False(map.ContainsValue("two"));
+            Assert.Equal(0, map.GetBack("two"));
             Assert.True(map.Remove(1));
             Assert.False(map.ContainsValue("one"));
             Assert.Equal(new[] { 2, 3 }, map.Select(p => p.Key).OrderBy(k => k));

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using System.Net;
 using System.Net.Sockets;
 using System.Security.Cryptography;
@@ -98,6 +99,10 @@ namespace TORLAFEN.Tests
             rest.Start();
             AssertSample(Serializer.Deserialize<ClientResponse>(reader.Read()));
             AssertSample(Serializer.Deserialize<ClientResponse>(reader.EndRead(reader.BeginRead(_ => { }))));
+            b.ReceiveTimeout = 5000;
+            a.Send(framed.Concat(framed).Concat(framed).ToArray());
+            for (int i = 0; i < 3; i++)
+                AssertSample(Serializer.Deserialize<ClientResponse>(reader.Read()));
             a.Send(BitConverter.GetBytes(int.MaxValue));
             Assert.Throws<InvalidDataException>(() => reader.Read());
         }

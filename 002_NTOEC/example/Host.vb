@@ -32,7 +32,7 @@ Module Host
             Dim type = If(params(i).ParameterType.IsByRef, params(i).ParameterType.GetElementType(), params(i).ParameterType)
             If i + 1 < words.Count Then
                 Dim day As Date
-                If type Is GetType(Double) AndAlso Date.TryParse(words(i + 1), CultureInfo.InvariantCulture, DateTimeStyles.None, day) Then
+                If type Is GetType(Double) AndAlso Not Double.TryParse(words(i + 1), NumberStyles.Float, CultureInfo.InvariantCulture, Nothing) AndAlso Date.TryParse(words(i + 1), CultureInfo.InvariantCulture, DateTimeStyles.None, day) Then
                     args(i) = day.ToOADate()
                 Else
                     args(i) = Convert.ChangeType(words(i + 1), type, CultureInfo.InvariantCulture)

@@ -141,11 +141,15 @@ namespace TORLAFEN.CommLib
 
     public byte[] Read()
     {
+      byte [] ret = Decode(null, 0);
+      if (ret != null)
+        return ret;
+
       int readCnt = m_Stream.Read(m_buffer, 0, bufsize);
       if (readCnt == 0)
         throw new EndOfStreamException("Connection closed");
 
-      byte [] ret = Decode(m_buffer, readCnt);
+      ret = Decode(m_buffer, readCnt);
       if(ret == null)
         return Read();
 
