@@ -79,7 +79,7 @@ namespace TORLAFEN
 
         public bool Contains(System.Collections.Generic.KeyValuePair<TKey, TValue> item)
         {
-            return ContainsKey(item.Key);
+            lock (SyncRoot) { TValue value; return Direct.TryGetValue(item.Key, out value) && Equals(value, item.Value); }
         }
 
         public void Clear()
@@ -103,7 +103,7 @@ namespace TORLAFEN
         public bool IsReadOnly { get { return false; } }
         public bool Remove(System.Collections.Generic.KeyValuePair<TKey, TValue> item)
         {
-            return Remove(item.Key);
+            lock (SyncRoot) { return Contains(item) && Remove(item.Key); }
         }
 
         public System.Collections.Generic.IEnumerator<System.Collections.Generic.KeyValuePair<TKey, TValue>> GetEnumerator()

@@ -110,15 +110,18 @@ namespace TORLAFEN
                 ThreadName = Thread.CurrentThread.Name;
                 if (string.IsNullOrEmpty(ThreadName))
                     ThreadName = "System #" + Thread.CurrentThread.GetHashCode();
-                if (sw.Elapsed > TimeSpan.FromMinutes(1))
+                lock (sw)
                 {
-                    reftime = DateTime.Now;
-                    sw.Reset();
-                    sw.Start();
-                    Timestamp = reftime;
+                    if (sw.Elapsed > TimeSpan.FromMinutes(1))
+                    {
+                        reftime = DateTime.Now;
+                        sw.Reset();
+                        sw.Start();
+                        Timestamp = reftime;
+                    }
+                    else
+                        Timestamp = reftime + sw.Elapsed;
                 }
-                else
-                    Timestamp = reftime + sw.Elapsed;
             }
         }
 

@@ -14,6 +14,8 @@ namespace TORLAFEN
                 a = b;
                 b = temp;
             }
+            if(b == 0)
+                return a;
             do
             {
                 r = a % b;

@@ -24,7 +24,7 @@ namespace TORLAFEN
 
     public bool Equals(Pair<T, U> other)
     {
-      return this.CompareTo(other) == 0;
+      return other != null && this.CompareTo(other) == 0;
     }
 
     public override int GetHashCode()
@@ -34,7 +34,7 @@ namespace TORLAFEN
 
     public override bool Equals(object obj)
     {
-      return Equals((Pair<T, U>)obj);
+      return Equals(obj as Pair<T, U>);
     }
 
     public override string ToString()

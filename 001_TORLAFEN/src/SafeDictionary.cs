@@ -642,7 +642,7 @@ namespace TORLAFEN
 					if (index > 0)
 					{
 						Range prev = List[index - 1];
-						if (Equals(prev.Value, value))
+						if (Equals(prev.Value, value) && prev.EndRange == key - 1)
 						{
 							// update boundaries & finish
 							prev.EndRange = key;
@@ -652,7 +652,7 @@ namespace TORLAFEN
 					if (index < List.Count)
 					{
 						Range next = List[index];
-						if (Equals(next.Value, value))
+						if (Equals(next.Value, value) && next.StartRange == key + 1)
 						{
 							// update boundaries & finish
 							next.StartRange = key;

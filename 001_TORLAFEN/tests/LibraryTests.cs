@@ -98,6 +98,11 @@ namespace TORLAFEN.Tests
             Assert.Equal('a', map[3]);
             Assert.False(map.TryGet(6, out _));
             Assert.Throws<IndexOutOfRangeException>(() => map[0]);
+            map.Add(8, 'c');
+            map.Add(12, 'd');
+            map.Add(10, 'd');
+            Assert.False(map.Contains(7) || map.Contains(11));
+            Assert.Equal(('c', 'd'), (map[8], map[10]));
         }
     }
 
@@ -144,8 +149,10 @@ namespace TORLAFEN.Tests
             Assert.Equal(OrderState.None, Enum<OrderState>.ParseDefault("nope"));
             Assert.Equal(6, MathExt.GCD(12, 18));
             Assert.Equal(4, MathExt.GCD(8, 12, 20));
+            Assert.Equal((5, 5), (MathExt.GCD(0, 5), MathExt.GCD(5, 0)));
             Assert.True(new Pair<int, string>(1, "b").CompareTo(new Pair<int, string>(1, "a")) > 0);
             Assert.Equal(new intPair(1, 2), new intPair(1, 2));
+            Assert.False(new intPair(1, 2).Equals((object)null) || new intPair(1, 2).Equals((object)"x"));
             int calls = 0;
             var lazy = new LazyValueInt(() => ++calls);
             Assert.Equal((1, 1), (lazy.Value, (int)lazy));

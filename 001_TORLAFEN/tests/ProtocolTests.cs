@@ -107,6 +107,42 @@ namespace TORLAFEN.Tests
             Assert.Throws<InvalidDataException>(() => reader.Read());
         }
 
+        class GateStream : MemoryStream
+        {
+            public readonly ManualResetEventSlim Gate = new ManualResetEventSlim();
+            public bool Fail;
+            public override void Write(byte[] buffer, int offset, int count)
+            {
+                Gate.Wait();
+                if (Fail) throw new IOException("broken");
+                base.Write(buffer, offset, count);
+            }
+        }
+
+        [Fact]
+        public void PacketStreamWritesWaitForEachOtherAndFailTogether()
+        {
+            var gate = new GateStream();
+            var stream = new PacketStream(gate);
+            var first = stream.BeginWrite(new byte[] { 1 }, _ => { });
+            var second = System.Threading.Tasks.Task.Run(() => stream.Write(new byte[] { 2, 3 }));
+            Thread.Sleep(100);
+            gate.Gate.Set();
+            Assert.True(second.Wait(5000));
+            stream.EndWrite(first);
+            var reader = new PacketStream(new MemoryStream(gate.ToArray()));
+            Assert.Equal(new byte[] { 1 }, reader.Read());
+            Assert.Equal(new byte[] { 2, 3 }, reader.Read());
+            gate.Gate.Reset();
+            gate.Fail = true;
+            var failed = stream.BeginWrite(new byte[] { 4 }, _ => { });
+            var queued = stream.BeginWrite(new byte[] { 5 }, _ => { });
+            gate.Gate.Set();
+            Assert.Throws<IOException>(() => stream.EndWrite(failed));
+            Assert.True(queued.AsyncWaitHandle.WaitOne(5000));
+            Assert.Throws<IOException>(() => stream.EndWrite(queued));
+        }
+
         [Fact]
         public void EncryptedMessagesCrossSocketsAndStreams()
         {

@@ -839,12 +839,13 @@ Public Class TORLAFENClientProxy
 
             If itotal <= 0 Then
 
-                ' An empty historical tick window whose end hour is before 23 is not reported.
+                ' An empty historical tick window that ends before 23:00 of its start's day is not reported.
                 ' Instead the next three-hour window is requested, starting three hours after this
                 ' one's start. For example, an empty 06:00 to 08:59:59.999 window leads to a
                 ' request for 09:00 to 11:59:59.999. This repeats until a window returns ticks or
-                ' reaches hour 23, and only then is an empty update with count 0 sent.
-                If Subscription.End.Hour < 23 Then
+                ' reaches hour 23 or the next day, and only then is an empty update with count 0 sent.
+                ' If the next request fails, the error is reported and the empty update is sent.
+                If Subscription.End.Hour < 23 And Subscription.End.Date = Subscription.Start.Date Then
 
                     TmpStart = Subscription.Start
                     ltime = TmpStart.AddHours(3)
@@ -854,10 +855,10 @@ Public Class TORLAFENClientProxy
 
                     Try
                         local_TORLAFENClient.RequestTicks(Subscription.Contract, ltime, toDate)
+                        Exit Sub
                     Catch
+                        local_Events.OnError(99, "Failed Ticks Request")
                     End Try
-
-                    Exit Sub
 
                 Else
                     TimeArray = Nothing

@@ -192,6 +192,8 @@ Public Class ProxyTests
         Assert.EndsWith("[5995.5] [4] [0] 1", events.WaitFor("OnTickDataUpdate ""ESZ6"""))
         proxy.RequestData("ESZ6", 3, day + 4)
         Assert.Equal("OnTickDataUpdate ""ESZ6"" Nothing Nothing Nothing Nothing 0", events.WaitFor("OnTickDataUpdate"))
+        proxy.RequestData("ESZ6", 3, day + 4 + 10 / 24)
+        Assert.Equal("OnTickDataUpdate ""ESZ6"" Nothing Nothing Nothing Nothing 0", events.WaitFor("OnTickDataUpdate"))
         proxy.RequestData("NOPE", 0, day)
         Assert.False(events.Has("OnDailyDataUpdate"))
     End Sub

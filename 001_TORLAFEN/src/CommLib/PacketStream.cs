@@ -255,11 +255,13 @@ namespace TORLAFEN.CommLib
       }
       catch (Exception ex)
       {
+        AsyncResult[] dropped = new AsyncResult[0];
         try
         {
           lock (this)
           {
             m_inWrite = false;
+            dropped = m_Queue.ToArray();
             m_Queue.Clear();
             m_WriteLock.Set();
           }
@@ -267,6 +269,11 @@ namespace TORLAFEN.CommLib
         catch { }
         asyncWrite.Exception = ex;
         asyncWrite.Complete();
+        foreach (AsyncResult queued in dropped)
+        {
+          queued.Exception = ex;
+          queued.Complete();
+        }
       }
     }
 
@@ -304,13 +311,19 @@ namespace TORLAFEN.CommLib
       byte [] buf = mem.ToArray();
       mem.Dispose();
 
-      lock (this)
+      while (true)
       {
         if (!m_WriteLock.WaitOne(TimeSpan.FromMinutes(1), true))
           throw new IOException("Stream.Write timed out");
 
-        m_inWrite = true;
-        m_WriteLock.Reset();
+        lock (this)
+        {
+          if (m_inWrite)
+            continue;
+          m_inWrite = true;
+          m_WriteLock.Reset();
+          break;
+        }
       }
 
       try

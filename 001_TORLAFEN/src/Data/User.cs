@@ -54,8 +54,8 @@ namespace TORLAFEN.Data {
 
 		#region IEquatable<UserSoftware> Members
 		public bool Equals(UserSoftware other) {
-			return this.AppTitle.Equals(other.AppTitle) && 
-				this.KeyToken.Equals(other.KeyToken);
+			return other != null && string.Equals(this.AppTitle, other.AppTitle) && 
+				string.Equals(this.KeyToken, other.KeyToken);
 		}
 		#endregion
 	}

@@ -46,7 +46,7 @@ namespace TORLAFEN.Data {
     public string Kinds;
     public void ParseKinds ( ) {
       ContractKinds = new List<ContractKind> ( );
-      foreach ( var kind in Kinds.Split ( new [] { ',', ' ', ';' } ) ) {
+      foreach ( var kind in Kinds.Split ( new [] { ',', ' ', ';' }, StringSplitOptions.RemoveEmptyEntries ) ) {
         try { ContractKinds.Add ( Enum<ContractKind>.Parse ( kind ) ); }
         catch { Log.WriteLine ( Severity.Err, "Wrong contract kind in route: {0} {1}", Name, kind ); }
       }
