@@ -27,11 +27,11 @@ namespace TORLAFEN.HashTools
 
     public void Parse(string Value)
     {
-      Regex CertificateNoCulture = new Regex(@"^(?<AppName>.*?),\s\bVersion=\b(?<Version>.*?),\s\bCulture=\b(?<Culture>.*?),\s\bPublicKeyToken=(?<HashCode>.*)$");
-      Regex CertificateWithCulture  = new Regex(@"^(?<AppName>.*?),\s\bVersion=\b(?<Version>.*?),\s\bHashCode=(?<HashCode>.*)$");
-      Match afound1 = CertificateNoCulture.Match(Value);
-      Match afound2 = CertificateWithCulture.Match(Value);
-      Match found = afound1.Success ? afound1 : (afound2.Success ? afound2 : null);
+      Regex CertificateWithCulture = new Regex(@"^(?<AppName>.*?),\s\bVersion=\b(?<Version>.*?),\s\bCulture=\b(?<Culture>.*?),\s\bPublicKeyToken=(?<HashCode>.*)$");
+      Regex CertificateNoCulture = new Regex(@"^(?<AppName>.*?),\s\bVersion=\b(?<Version>.*?),\s\bHashCode=(?<HashCode>.*)$");
+      Match foundWithCulture = CertificateWithCulture.Match(Value);
+      Match foundNoCulture = CertificateNoCulture.Match(Value);
+      Match found = foundWithCulture.Success ? foundWithCulture : (foundNoCulture.Success ? foundNoCulture : null);
       if (found != null)
       {
         m_AppTitle = found.Groups["AppName"].Value;
