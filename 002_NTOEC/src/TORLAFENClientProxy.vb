@@ -2,7 +2,7 @@ Imports System
 Imports System.Collections
 Imports System.Collections.Generic
 Imports TORLAFEN
-Imports CommLib
+Imports TORLAFEN.CommLib
 Imports NTOrderServerTORLAFEN
 
 Public Class TORLAFENClientProxy
@@ -160,7 +160,6 @@ Public Class TORLAFENClientProxy
     Public Sub GetAccountInfo(ByRef AccountInfo As Object)
 
         Dim i, k, count As Integer
-        Dim code As Integer
         Dim x As TORLAFEN.API.Account
 
         count = local_TORLAFENClient.Accounts.Count
@@ -179,16 +178,13 @@ Public Class TORLAFENClientProxy
             x = local_TORLAFENClient.Accounts.GetByIndex(i)
             k = i * 2
             AccountInfo(0, k + 1) = x.Name
-            code = 68
-            AccountInfo(0, k + 2) = code
+            AccountInfo(0, k + 2) = NTAccountInfo_DefaultColor Or NTAccountInfo_IsStr
             ' Balance excludes settled PnL. For example, a net liquidating value of 10500 and a
             ' SettlePnL of 500 give 10000.
             AccountInfo(1, k + 1) = x.TotalBalance.NetLiquidatingValue - x.TotalBalance.SettlePnL
-            code = 132
-            AccountInfo(1, k + 2) = code
+            AccountInfo(1, k + 2) = NTAccountInfo_DefaultColor Or NTAccountInfo_IsDollar
             AccountInfo(2, k + 1) = x.TotalBalance.SettlePnL
-            code = 132
-            AccountInfo(2, k + 2) = code
+            AccountInfo(2, k + 2) = NTAccountInfo_DefaultColor Or NTAccountInfo_IsDollar
         Next
 
     End Sub
@@ -226,9 +222,9 @@ Public Class TORLAFENClientProxy
 
             .Contract = cx
 
-            If OrderType = 0 Then
+            If OrderType = NTOrderType_Buy Then
                 .Side = TORLAFEN.Data.OrderSide.BUY
-            ElseIf OrderType = 1 Then
+            ElseIf OrderType = NTOrderType_Sell Then
                 .Side = TORLAFEN.Data.OrderSide.SELL
             Else
                 ' An invalid code only raises an error here. The draft still goes on to the
@@ -236,13 +232,13 @@ Public Class TORLAFENClientProxy
                 local_Events.OnError(100, "Order Side Error")
             End If
 
-            If OrderMod = 0 Then
+            If OrderMod = NTOrderMod_Market Then
                 .Type = TORLAFEN.Data.OrderType.MARKET
-            ElseIf OrderMod = 1 Then
+            ElseIf OrderMod = NTOrderMod_Limit Then
                 .Type = TORLAFEN.Data.OrderType.LIMIT
-            ElseIf OrderMod = 2 Then
+            ElseIf OrderMod = NTOrderMod_Stop Then
                 .Type = TORLAFEN.Data.OrderType.STOP
-            ElseIf OrderMod = 3 Then
+            ElseIf OrderMod = NTOrderMod_StopLimit Then
                 .Type = TORLAFEN.Data.OrderType.STOPLIMIT
                 ' For stop-limit orders, the one OrderPrice is used as both Price2 and Price.
                 .Price2 = OrderPrice
@@ -253,9 +249,9 @@ Public Class TORLAFENClientProxy
             .Price = OrderPrice
             .Quantity = OrderSize
 
-            If OrderTIF = 0 Then
+            If OrderTIF = NTOrderTimeFrame_Day Then
                 .Flags = TORLAFEN.Data.OrderFlags.FOK
-            ElseIf OrderTIF = 1 Then
+            ElseIf OrderTIF = NTOrderTimeFrame_GoodTilCancel Then
                 .Flags = TORLAFEN.Data.OrderFlags.GTC
             Else
                 local_Events.OnError(100, "Order TIF Error")
@@ -597,39 +593,39 @@ Public Class TORLAFENClientProxy
             ' as working.
             If .CurrentState = TORLAFEN.Data.OrderState.Completed Then
                 If ordersize >= .Quantity Then
-                    orderstate = 1
+                    orderstate = NTOrderStatus_Filled
                 End If
 
             ElseIf .CurrentState = TORLAFEN.Data.OrderState.CANCELLED Then
-                orderstate = 3
+                orderstate = NTOrderStatus_Cancelled
             ElseIf .CurrentState = TORLAFEN.Data.OrderState.REJECTED Then
-                orderstate = 8
+                orderstate = NTOrderStatus_BrokerRejected
             Else
-                orderstate = 0
+                orderstate = NTOrderStatus_Open
             End If
 
             If .Side = TORLAFEN.Data.OrderSide.BUY Then
-                orderside = 0
+                orderside = NTOrderType_Buy
             ElseIf .Side = TORLAFEN.Data.OrderSide.SELL Then
-                orderside = 1
+                orderside = NTOrderType_Sell
             Else
             End If
 
             If .Type = TORLAFEN.Data.OrderType.MARKET Then
-                ordermod = 0
+                ordermod = NTOrderMod_Market
             ElseIf .Type = TORLAFEN.Data.OrderType.LIMIT Then
-                ordermod = 1
+                ordermod = NTOrderMod_Limit
             ElseIf .Type = TORLAFEN.Data.OrderType.STOP Then
-                ordermod = 2
+                ordermod = NTOrderMod_Stop
             ElseIf .Type = TORLAFEN.Data.OrderType.STOPLIMIT Then
-                ordermod = 3
+                ordermod = NTOrderMod_StopLimit
             Else
             End If
 
             If .Flags = TORLAFEN.Data.OrderFlags.FOK Then
-                ordertif = 0
+                ordertif = NTOrderTimeFrame_Day
             ElseIf .Flags = TORLAFEN.Data.OrderFlags.GTC Then
-                ordertif = 1
+                ordertif = NTOrderTimeFrame_GoodTilCancel
             Else
             End If
 
@@ -651,8 +647,6 @@ Public Class TORLAFENClientProxy
     Private Sub local_OnDOMChanged(ByVal Contract As TORLAFEN.API.Contract) Handles local_TORLAFENClient.OnDOMChanged
 
         Dim i As Integer
-        Dim tmp As Integer
-        Dim tmp2 As Double
         Dim dom As TORLAFEN.API.DOM
         Dim BidPrice(), AskPrice() As Double
         Dim BidSize(), AskSize() As Integer
@@ -661,26 +655,22 @@ Public Class TORLAFENClientProxy
 
         ReDim AskPrice(dom.AskLevels.Length - 1)
         For i = 0 To dom.AskLevels.Length - 1
-            tmp2 = dom.AskLevels(i)
-            AskPrice(i) = tmp2
+            AskPrice(i) = dom.AskLevels(i)
         Next
 
         ReDim AskSize(dom.AskSizes.Length - 1)
         For i = 0 To dom.AskSizes.Length - 1
-            tmp = dom.AskSizes(i)
-            AskSize(i) = tmp
+            AskSize(i) = dom.AskSizes(i)
         Next
 
         ReDim BidPrice(dom.BidLevels.Length - 1)
         For i = 0 To dom.BidLevels.Length - 1
-            tmp2 = dom.BidLevels(i)
-            BidPrice(i) = tmp2
+            BidPrice(i) = dom.BidLevels(i)
         Next
 
         ReDim BidSize(dom.BidSizes.Length - 1)
         For i = 0 To dom.BidSizes.Length - 1
-            tmp = dom.BidSizes(i)
-            BidSize(i) = tmp
+            BidSize(i) = dom.BidSizes(i)
         Next
 
         Try
